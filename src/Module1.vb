@@ -34,7 +34,7 @@ Module Module1
                     r &= .Columns(i).HeaderText.ToString & vbTab
                 End If
             Next
-            r &= vbCr
+            r &= vbCrLf
 
             For i = 0 To .Rows.Count - 1
 
@@ -48,7 +48,7 @@ Module Module1
                         End If
                     End If
                 Next
-                r &= vbCr
+                r &= vbCrLf
             Next
         End With
         Return r

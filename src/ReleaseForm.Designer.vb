@@ -80,7 +80,7 @@ Partial Class ReleaseForm
         'OKButton
         '
         Me.OKButton.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.OKButton.Location = New System.Drawing.Point(447, 532)
+        Me.OKButton.Location = New System.Drawing.Point(447, 478)
         Me.OKButton.Margin = New System.Windows.Forms.Padding(2)
         Me.OKButton.Name = "OKButton"
         Me.OKButton.Size = New System.Drawing.Size(80, 41)

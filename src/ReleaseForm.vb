@@ -11,4 +11,8 @@ Public Class ReleaseForm
 
     End Sub
 
+    Private Sub OKButton_Click(sender As Object, e As System.EventArgs) Handles OKButton.Click
+        Close()
+    End Sub
+
 End Class

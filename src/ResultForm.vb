@@ -531,7 +531,7 @@ Public Class ResultForm
                 ' Each assignment raises EmissionComboBox_SelectedIndexChanged before the image is
                 ' taken.
                 EmissionComboBox.SelectedIndex = i
-                sPath = dialog.SelectedPath & "\" & ReplaceSpaces(sFNumP & TabPage4.Text) & "_" & EmissionComboBox.SelectedItem & ".jpeg"
+                sPath = dialog.SelectedPath & IO.Path.DirectorySeparatorChar & ReplaceSpaces(sFNumP & TabPage4.Text) & "_" & EmissionComboBox.SelectedItem & ".jpeg"
 
                 Using ms As New IO.MemoryStream()
                     EmissionChart.SaveImage(ms, DataVisualization.Charting.ChartImageFormat.Jpeg)
@@ -545,7 +545,7 @@ Public Class ResultForm
             Rescue = TimePointComboBox.SelectedIndex
             For i = 0 To TimePointComboBox.Items.Count - 1
                 TimePointComboBox.SelectedIndex = i
-                sPath = dialog.SelectedPath & "\" & ReplaceSpaces(sFNumP & TabPage1.Text) &
+                sPath = dialog.SelectedPath & IO.Path.DirectorySeparatorChar & ReplaceSpaces(sFNumP & TabPage1.Text) &
                     "_" & TimePointComboBox.SelectedItem & ".jpeg"
                 Using ms As New IO.MemoryStream()
                     ResultPieChart.SaveImage(ms, DataVisualization.Charting.ChartImageFormat.Jpeg)
@@ -559,7 +559,7 @@ Public Class ResultForm
             Rescue = OutputComboBox.SelectedIndex
             For i = 0 To OutputComboBox.Items.Count - 1
                 OutputComboBox.SelectedIndex = i
-                sPath = dialog.SelectedPath & "\" & ReplaceSpaces(sFNumP & TabPage2.Text) &
+                sPath = dialog.SelectedPath & IO.Path.DirectorySeparatorChar & ReplaceSpaces(sFNumP & TabPage2.Text) &
                     "_" & OutputComboBox.SelectedItem & ".jpeg"
                 Using ms As New IO.MemoryStream()
                     ResultChart.SaveImage(ms, DataVisualization.Charting.ChartImageFormat.Jpeg)
@@ -656,18 +656,12 @@ Public Class ResultForm
                         ResultChart.SaveImage(ms, DataVisualization.Charting.ChartImageFormat.Jpeg)
                 End Select
 
+                ' The chart is drawn at the page origin, not inside the margins.
                 Using bmpTemp As New Bitmap(ms)
-                    Clipboard.SetImage(bmpTemp)
+                    e.Graphics.DrawImage(bmpTemp, 0, 0)
                 End Using
 
             End Using
-
-            ' The chart reaches the printer through the clipboard, so printing a chart replaces
-            ' whatever the user had copied. It is drawn at the page origin, not inside the
-            ' margins.
-            Dim printImage As Bitmap = Clipboard.GetDataObject().GetData("Bitmap", True)
-            e.Graphics.DrawImage(printImage, 0, 0)
-            printImage.Dispose()
 
         End If
     End Sub
@@ -696,7 +690,7 @@ Public Class ResultForm
                 End Select
 
                 Using bmpTemp As New Bitmap(ms)
-                    Clipboard.SetImage(bmpTemp)
+                    Clipboard.SetImage(New Bitmap(bmpTemp))
                 End Using
 
             End Using

@@ -1,0 +1,94 @@
+Imports System.Drawing.Printing
+Imports System.Windows.Forms.DataVisualization.Charting
+
+Public Class ResultFormTests
+
+    <Fact>
+    Public Sub ResultWindowShowsChartsTableAndReport()
+        Dim results As ResultForm = CalculatedResultForm()
+
+        Assert.Equal(6, results.ResultChart.Series.Count)
+        For j = 0 To 5
+            Assert.Equal(NewStudy.EntriesResult, results.ResultChart.Series(j).Points.Count)
+            Assert.Equal(2, results.EmissionChart.Series(j).Points.Count)
+            Assert.Equal(SteadyState(0, j + 1), results.ResultPieChart.Series(0).Points(j).YValue)
+        Next
+        Assert.Equal(2, results.MackayIIIDataGridView.RowCount)
+        Assert.Contains("Level III steady state distributions", results.ReportRichTextBox.Text)
+        Assert.Contains("Lindane", results.ReportRichTextBox.Text)
+        Assert.Contains("Area" & vbTab & "km2" & vbTab & "40000" & vbTab, results.ReportRichTextBox.Lines)
+
+        Using jpeg As New IO.MemoryStream
+            results.ResultChart.SaveImage(jpeg, ChartImageFormat.Jpeg)
+            jpeg.Position = 0
+            Using picture As Drawing.Image = Drawing.Image.FromStream(jpeg)
+                Assert.Equal(Drawing.Imaging.ImageFormat.Jpeg.Guid, picture.RawFormat.Guid)
+                Assert.Equal(results.ResultChart.Size, picture.Size)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChartsFollowTheChosenViews()
+        Dim results As ResultForm = CalculatedResultForm()
+        Dim chart As Chart = results.ResultChart
+
+        results.OutputComboBox.SelectedIndex = 1
+        Dim i As Integer = NewStudy.EntriesResult \ 2
+        Assert.Equal(100, Enumerable.Range(0, 6).Sum(Function(j) chart.Series(j).Points(i).YValue), 6)
+        Assert.Equal("Residue (%)", chart.ChartAreas(0).AxisY.Title)
+
+        results.CompartmentsCheckedListBox.SetItemChecked(1, False)
+        results.CompartmentsCheckedListBox.SelectedIndex = 1
+        Assert.False(chart.Series("Water").Enabled)
+        Assert.True(chart.Series("Soil").Enabled)
+
+        results.EmissionComboBox.SelectedIndex = 1
+        Assert.Equal(NewStudy.SubstanceData.relEmission(1, 2), results.EmissionChart.Series(1).Points(1).YValue)
+
+        results.TimePointComboBox.SelectedIndex = 1
+        Assert.Equal(SteadyState(1, 3), results.ResultPieChart.Series(0).Points(2).YValue)
+    End Sub
+
+    <Fact>
+    Public Sub PrintAndCopyTakeTheCurrentTab()
+        Dim results As ResultForm = CalculatedResultForm()
+        Dim preview As New PreviewPrintController
+        results.PrintDocument1.PrintController = preview
+
+        results.ResultTabControl.SelectedIndex = 2
+        results.PrintDocument1.Print()
+        Assert.Single(preview.GetPreviewPageInfo())
+
+        results.ResultTabControl.SelectedIndex = 3
+        results.PrintDocument1.Print()
+        Assert.True(preview.GetPreviewPageInfo().Length > 1)
+
+        Clipboard.Clear()
+        results.ResultTabControl.SelectedIndex = 1
+        results.KopierenToolStripButton.PerformClick()
+        Assert.True(Clipboard.ContainsImage())
+
+        results.ResultTabControl.SelectedIndex = 3
+        results.ReportRichTextBox.Select(0, 40)
+        results.KopierenToolStripButton.PerformClick()
+        Assert.Contains("StockPollutionModel", Clipboard.GetText())
+    End Sub
+
+    <Fact>
+    Public Sub CancelOrClosingEnablesTheMainFormAgain()
+        Dim results As ResultForm = CalculatedResultForm()
+        Dim main As MainForm = My.MyProject.Forms.MainForm
+
+        results.CancButton.PerformClick()
+
+        Assert.True(results.IsDisposed)
+        Assert.True(main.Enabled)
+
+        main.CalButton.PerformClick()
+        Assert.False(main.Enabled)
+        My.MyProject.Forms.ResultForm.Close()
+        Assert.True(main.Enabled)
+    End Sub
+
+End Class
