@@ -794,10 +794,10 @@ Public Class MainForm
 
         If dgv IsNot Nothing AndAlso Clipboard.ContainsText Then
             If dgv.SelectedCells.Count > 0 Then
-                ' Lines are split on CR LF. The loop below stops at r.Length - 2, dropping the
-                ' last piece, which is empty when the text ends with a line break. A single line
-                ' without a trailing break is therefore not pasted.
-                Dim rowSplitter As String() = {vbCr & vbLf}
+                ' Lines are split on CR LF or LF. The loop below stops at r.Length - 2, dropping
+                ' the last piece, which is empty when the text ends with a line break. A single
+                ' line without a trailing break is therefore not pasted.
+                Dim rowSplitter As String() = {vbCr & vbLf, vbLf}
                 Dim columnSplitter As Char() = {vbTab}
 
                 'get the indexes of the first selected cell

@@ -42,7 +42,7 @@ Public Class MainFormTests
         grid.Rows.Add({0, 10, 10, 0, 0, 0, 0})
         grid.Rows.Add({1, 10, 10, 0, 0, 0, 0})
 
-        Clipboard.SetText("2" & vbTab & "7" & vbTab & "8" & vbCrLf)
+        Clipboard.SetText("2" & vbTab & "7" & vbTab & "8" & vbLf)
         grid.CurrentCell = grid.Item(0, 1)
         main.PasteToolStripMenuItem.PerformClick()
 

@@ -27,14 +27,6 @@ Namespace Global.System.Windows.Forms.DataVisualization.Charting
             MyBase.InsertItem(index, item)
             Chart.Changed()
         End Sub
-        Protected Overrides Sub SetItem(ByVal index As Integer, ByVal item As T)
-            MyBase.SetItem(index, item)
-            Chart.Changed()
-        End Sub
-        Protected Overrides Sub RemoveItem(ByVal index As Integer)
-            MyBase.RemoveItem(index)
-            Chart.Changed()
-        End Sub
         Protected Overrides Sub ClearItems()
             MyBase.ClearItems()
             Chart.Changed()
