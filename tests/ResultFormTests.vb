@@ -53,16 +53,14 @@ Public Class ResultFormTests
     <Fact>
     Public Sub PrintAndCopyTakeTheCurrentTab()
         Dim results As ResultForm = CalculatedResultForm()
-        Dim preview As New PreviewPrintController
-        results.PrintDocument1.PrintController = preview
+        Dim document As New PageDocument
+        results.PrintDocument1 = document
 
         results.ResultTabControl.SelectedIndex = 2
-        results.PrintDocument1.Print()
-        Assert.Single(preview.GetPreviewPageInfo())
+        Assert.Equal(1, document.PrintPages())
 
         results.ResultTabControl.SelectedIndex = 3
-        results.PrintDocument1.Print()
-        Assert.True(preview.GetPreviewPageInfo().Length > 1)
+        Assert.True(document.PrintPages() > 1)
 
         Clipboard.Clear()
         results.ResultTabControl.SelectedIndex = 1
@@ -74,6 +72,23 @@ Public Class ResultFormTests
         results.KopierenToolStripButton.PerformClick()
         Assert.Contains("StockPollutionModel", Clipboard.GetText())
     End Sub
+
+    ' Raises the print events as Print does, on a landscape A4 bitmap, so no printer is needed.
+    Private Class PageDocument
+        Inherits PrintDocument
+
+        Public Function PrintPages() As Integer
+            OnBeginPrint(New PrintEventArgs)
+            Dim page As PrintPageEventArgs
+            Do
+                page = New PrintPageEventArgs(Drawing.Graphics.FromImage(New Drawing.Bitmap(1169, 827)),
+                                              New Drawing.Rectangle(100, 100, 969, 627), New Drawing.Rectangle(0, 0, 1169, 827), Nothing)
+                OnPrintPage(page)
+                PrintPages += 1
+            Loop While page.HasMorePages
+        End Function
+
+    End Class
 
     <Fact>
     Public Sub CancelOrClosingEnablesTheMainFormAgain()
