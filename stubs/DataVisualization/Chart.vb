@@ -75,7 +75,7 @@ Namespace Global.System.Windows.Forms.DataVisualization.Charting
     End Class
 
     ''' <summary>
-    ''' Minimum and Maximum are NaN until set; then the range follows the data.
+    ''' Minimum and Maximum are NaN, and the range follows the data, until they are set.
     ''' </summary>
     Public Class Axis
         Private MinimumValue As Double = Double.NaN
