@@ -722,23 +722,26 @@ Public Class MainForm
             Datei = New FileStream(dateiname, FileMode.Open)
             DateiReader = New StreamReader(Datei)
             i = -1
-            Do While (DateiReader.Peek() <> -1)
-                i = i + 1
-                eingabe = DateiReader.ReadLine()
-                ' Each line must contain a tab. Without one, InStr gives 0, Mid receives length -1
-                ' and throws. The time and values arrays hold 1001 entries, so a longer file
-                ' throws.
-                time(i) = zahl(Trim(Mid(eingabe, 1, InStr(1, eingabe, Chr(9)) - 1)))    'PC bis Teilstring vor Tabulator
-                eingabe = Mid(eingabe, InStr(1, eingabe, Chr(9)) + 1, 1000)      '1000 Zeichen ab Tabulator+1
-                values(i) = zahl(eingabe)
-            Loop
+            Try
+                Do While (DateiReader.Peek() <> -1)
+                    i = i + 1
+                    eingabe = DateiReader.ReadLine()
+                    ' Each line must contain a tab. Without one, InStr gives 0, Mid receives length
+                    ' -1 and throws. The time and values arrays hold 1001 entries, so a longer file
+                    ' throws. Either way the file is closed.
+                    time(i) = zahl(Trim(Mid(eingabe, 1, InStr(1, eingabe, Chr(9)) - 1)))    'PC bis Teilstring vor Tabulator
+                    eingabe = Mid(eingabe, InStr(1, eingabe, Chr(9)) + 1, 1000)      '1000 Zeichen ab Tabulator+1
+                    values(i) = zahl(eingabe)
+                Loop
+            Finally
+                DateiReader.Close()
+            End Try
             NumValues = i + 1
             ' Clears time entries left over from a previous longer file. The values array is not
             ' cleared.
             For j = NumValues To 1000
                 time(j) = 0
             Next
-            DateiReader.Close()
             MsgBox(dateiname & " was read.")
             Return True
         End If

@@ -40,9 +40,10 @@ Module Module1
 
                 For j = 0 To .ColumnCount - 1
                     If .Columns(j).Visible Then
-                        ' A Nothing cell adds no tab, so the later values in that row move one
-                        ' column left.
+                        ' A Nothing cell still adds its tab, so the later values in that row stay
+                        ' under their headers.
                         If .Item(j, i).Value Is Nothing Then
+                            r &= vbTab
                         Else
                             r &= .Item(j, i).Value.ToString & vbTab
                         End If
@@ -165,7 +166,7 @@ Module Module1
         r.Append("AUC" & vbTab)
         For l = 0 To 5
             ' Index l + 1 because element 0 of the AUC array holds no compartment.
-            r.Append(AUC(Result, 0, NewStudy.EntriesResult, 6)(l + 1).ToString("0.000") & vbTab)
+            r.Append(AUC(Result, 0, NewStudy.EntriesResult - 1, 6)(l + 1).ToString("0.000") & vbTab)
         Next
 
         r.AppendLine()

@@ -84,7 +84,7 @@ Public Class ResultForm
             TimePointNames(i) = NewStudy.SubstanceData.relEmission(i, 0).ToString
             If NewStudy(i) > 0 Then
                 TimePointComboBox.Items.Add(NewStudy.SubstanceData.relEmission(i, 0).ToString)
-                TimePointNames(i) = TimePointComboBox.Items(i).ToString
+                TimePointNames(i) = TimePointComboBox.Items(TimePointComboBox.Items.Count - 1).ToString
             End If
         Next
 
@@ -104,9 +104,9 @@ Public Class ResultForm
             .SelectionTabs = {300, 400, 450}
             ' Report sections are located by their heading text. Renaming "Substance", "Results",
             ' "Level III" or "Level IV" in WriteReport changes which lines get which tab stops.
-            .Select(.Find("Substance"), .Find("Results"))
+            .Select(.Find("Substance"), .Find("Results") - .Find("Substance"))
             .SelectionTabs = {100, 200, 300, 400, 500, 650, 700, 850, 1000}
-            .Select(.Find("Level III"), .Find("Level IV"))
+            .Select(.Find("Level III"), .Find("Level IV") - .Find("Level III"))
             .SelectionTabs = {70, 140, 210, 280, 370, 520, 590, 750, 850}
             .Select(.Find("Level IV"), .Text.Length)
             .SelectionTabs = {100, 200, 300, 400, 500, 650, 700, 850, 1000}
@@ -187,10 +187,10 @@ Public Class ResultForm
             ' Values are shown as percent with three decimals, e.g. 12.3456 shows as 12.346.
             For i = 0 To NewStudy.SubstanceData.NumEmissionData - 1
                 If NewStudy(i) > 0 Then
-                    .Rows.Add()
-                    .Item(0, i).Value = NewStudy.SubstanceData(i, 0).ToString
+                    Dim k As Integer = .Rows.Add()
+                    .Item(0, k).Value = NewStudy.SubstanceData(i, 0).ToString
                     For j = 1 To 6
-                        .Item(j, i).Value = SteadyState(i, j).ToString("0.000")
+                        .Item(j, k).Value = SteadyState(i, j).ToString("0.000")
                     Next
                 End If
             Next
@@ -400,7 +400,7 @@ Public Class ResultForm
 
         Dim dialog As New SaveFileDialog
         Dim sFNumP As String = ""
-        sFNumP = MainForm.LocationComboBox.SelectedItem + "_" + Date.Today.ToString("yyyyMMdd") + "_" + MainForm.SubstanceComboBox.SelectedText
+        sFNumP = MainForm.LocationComboBox.SelectedItem + "_" + Date.Today.ToString("yyyyMMdd") + "_" + MainForm.SubstanceComboBox.SelectedItem
 
         ' Tab indexes follow the order the designer adds the pages: 0 emission, 1 steady state
         ' pie, 2 residue, 3 report. Reordering the tabs changes which chart is saved, printed or
@@ -642,6 +642,7 @@ Public Class ResultForm
             If (iOffset < iArraySize) Then
                 e.HasMorePages = True
             End If
+            printBrush.Dispose()
 
         Else
 
@@ -700,7 +701,7 @@ Public Class ResultForm
     End Sub
 
     Private Sub CompartmentsCheckedListBox_SelectedIndexChanged(sender As Object, e As EventArgs) _
-                                                Handles CompartmentsCheckedListBox.SelectedIndexChanged
+                                                Handles CompartmentsCheckedListBox.SelectedIndexChanged, CompartmentsCheckedListBox.KeyUp, CompartmentsCheckedListBox.MouseUp
         Dim Maxy1 As Double = 0
         Dim Max_ As Double = 0
 
@@ -739,7 +740,7 @@ Public Class ResultForm
     End Sub
 
     Private Sub EmissionCheckedListBox_SelectedIndexChanged(sender As Object, e As EventArgs) _
-                                                Handles EmissionCheckedListBox.SelectedIndexChanged
+                                                Handles EmissionCheckedListBox.SelectedIndexChanged, EmissionCheckedListBox.KeyUp, EmissionCheckedListBox.MouseUp
         Dim Maxy1 As Double = 0
         Dim Max_ As Double = 0
 

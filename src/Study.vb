@@ -239,18 +239,20 @@ Public Class Study
         ReDim L(j, 6)
         'The parameter substance input is in years. The model works here with hours.
         For q = 1 To j Step O1 'building the matrix of variations cum amounts.
-            ' Column 0 of Emission holds times in years. Up to row P2's time that row's rates are
-            ' used flat. Past it, LINT is given rows P2 and P2 + 1, and P2 moves on by one row, so
-            ' Emission needs a row beyond each one passed.
-            If (q / 24 / 365) <= SubstVal.Emission(P2, 0) Then
+            ' Column 0 of EmissionInput holds times in years. P2 moves on to the last row whose time
+            ' this hour has passed. Before the first row's time and past the last row's, that
+            ' row's rates are used flat; between rows P2 and P2 + 1, LINT interpolates them.
+            Do While P2 < SubstVal.NumEmissionData - 1 AndAlso (q / 24 / 365) > SubstVal.EmissionInput(P2 + 1, 0)
+                P2 = P2 + 1
+            Loop
+            If (q / 24 / 365) <= SubstVal.EmissionInput(P2, 0) OrElse P2 = SubstVal.NumEmissionData - 1 Then
                 For y1 = 1 To 6
-                    L(q, y1) = SubstVal.Emission(P2, y1)
+                    L(q, y1) = SubstVal.EmissionInput(P2, y1)
                 Next y1
             Else
                 For y1 = 1 To 6
-                    L(q, y1) = LINT(New Double() {SubstVal.Emission(P2, 0), SubstVal.Emission(P2 + 1, 0)}, New Double() {SubstVal.Emission(P2, y1), SubstVal.Emission(P2 + 1, y1)}, q / 24 / 365)
+                    L(q, y1) = LINT(New Double() {SubstVal.EmissionInput(P2, 0), SubstVal.EmissionInput(P2 + 1, 0)}, New Double() {SubstVal.EmissionInput(P2, y1), SubstVal.EmissionInput(P2 + 1, y1)}, q / 24 / 365)
                 Next y1
-                P2 = P2 + 1
             End If
         Next q
         Dim a() As Double
@@ -268,16 +270,15 @@ Public Class Study
         For z1 = 0 To SubstVal.NumEmissionData - 1
             For q1 = 1 To 6
                 If a(z1) > 0 Then
-                    SubstVal.relEmission(z1, q1) = 100 * (SubstVal.Emission(z1, q1) / a(z1))
-                Else : SubstVal.relEmission(z1, q1) = SubstVal.Emission(z1, q1)
+                    SubstVal.relEmission(z1, q1) = 100 * (SubstVal.EmissionInput(z1, q1) / a(z1))
+                Else : SubstVal.relEmission(z1, q1) = SubstVal.EmissionInput(z1, q1)
                 End If
             Next
         Next
 
         ' Moves ConnectionFraction percent times SludgeFraction percent of the water emission to
         ' soil; 80 and 25 move 20 percent. L is built before this step, so it is moved separately.
-        ' Emission is rewritten too, and Substance keeps the caller's array, so a second call
-        ' moves the share again.
+        ' Emission is rewritten from EmissionInput, so a second call moves the share only once.
         If SubstVal.UseSPT Then
             For p3 = 1 To j
                 L(p3, 3) = L(p3, 3) + L(p3, 2) * (EnvVal.ConnectionFraction) / 100 * (SludgeFraction) / 100
@@ -287,8 +288,8 @@ Public Class Study
             For z1 = 0 To SubstVal.NumEmissionData - 1
                 SubstVal.relEmission(z1, 3) = SubstVal.relEmission(z1, 3) + SubstVal.relEmission(z1, 2) * (EnvVal.ConnectionFraction) / 100 * (SludgeFraction) / 100
                 SubstVal.relEmission(z1, 2) = SubstVal.relEmission(z1, 2) - SubstVal.relEmission(z1, 2) * (EnvVal.ConnectionFraction) / 100 * (SludgeFraction) / 100
-                SubstVal.Emission(z1, 3) = SubstVal.Emission(z1, 3) + SubstVal.Emission(z1, 2) * (EnvVal.ConnectionFraction) / 100 * (SludgeFraction) / 100
-                SubstVal.Emission(z1, 2) = SubstVal.Emission(z1, 2) - SubstVal.Emission(z1, 2) * (EnvVal.ConnectionFraction) / 100 * (SludgeFraction) / 100
+                SubstVal.Emission(z1, 3) = SubstVal.EmissionInput(z1, 3) + SubstVal.EmissionInput(z1, 2) * (EnvVal.ConnectionFraction) / 100 * (SludgeFraction) / 100
+                SubstVal.Emission(z1, 2) = SubstVal.EmissionInput(z1, 2) - SubstVal.EmissionInput(z1, 2) * (EnvVal.ConnectionFraction) / 100 * (SludgeFraction) / 100
             Next
         End If
 

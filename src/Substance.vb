@@ -23,6 +23,7 @@ Public Class Substance
     ''' into air, water, soil, sediment, suspended matter and biota.
     ''' </summary>
     Dim EmissionValue(,) As Double
+    Dim EmissionInputValue(,) As Double
     Dim NumEmissionDataValue As Integer
     Dim EmissionTimeValue As Double
     Dim ObsTimeValue As Double
@@ -83,6 +84,15 @@ Public Class Substance
         End Set
         Get
             Return EmissionValue(Index1, Index2)
+        End Get
+    End Property
+    ''' <summary>
+    ''' The emission rows as the caller handed them in. Study reads these, so a second calculation
+    ''' does not move the SPT share again.
+    ''' </summary>
+    Public ReadOnly Property EmissionInput(ByVal Index1 As Integer, ByVal Index2 As Integer) As Double
+        Get
+            Return EmissionInputValue(Index1, Index2)
         End Get
     End Property
     Public Property relEmission(ByVal Index1 As Integer, ByVal Index2 As Integer) As Double
@@ -231,12 +241,13 @@ Public Class Substance
     End Property
 
     ''' <summary>
-    ''' Both arrays are kept by reference, not copied, so Study's changes to Emission reach the
-    ''' caller's array.
+    ''' The emission array is kept as EmissionInput and copied into Emission, so Study's changes
+    ''' to Emission do not reach the caller's array. SPT is kept by reference.
     ''' </summary>
     Sub New(ByVal Name As String, ByVal Emission(,) As Double, ByVal SPT(,) As Double)
         SubstanceName = Name
-        EmissionValue = Emission
+        EmissionInputValue = Emission
+        EmissionValue = Emission.Clone
         SPTValues = SPT
     End Sub
 

@@ -17,6 +17,9 @@ Public Class ResultFormTests
         Assert.Contains("Level III steady state distributions", results.ReportRichTextBox.Text)
         Assert.Contains("Lindane", results.ReportRichTextBox.Text)
         Assert.Contains("Area" & vbTab & "km2" & vbTab & "40000" & vbTab, results.ReportRichTextBox.Lines)
+        ' The area under the curve ends at the last row of the run.
+        Dim area() As Double = AUC(Result, 0, NewStudy.EntriesResult - 1, 6)
+        Assert.Contains("AUC" & vbTab & String.Concat(area.Skip(1).Select(Function(a) a.ToString("0.000") & vbTab)), results.ReportRichTextBox.Lines)
 
         Using jpeg As New IO.MemoryStream
             results.ResultChart.SaveImage(jpeg, ChartImageFormat.Jpeg)
@@ -43,11 +46,26 @@ Public Class ResultFormTests
         Assert.False(chart.Series("Water").Enabled)
         Assert.True(chart.Series("Soil").Enabled)
 
+        ' The space key checks the selected compartment again.
+        results.ResultTabControl.SelectedIndex = 2
+        Dim list As CheckedListBox = results.CompartmentsCheckedListBox
+        For Each key In {&H100, &H102, &H101}
+            list.WindowTarget.OnMessage(Message.Create(list.Handle, key, New IntPtr(Keys.Space), IntPtr.Zero))
+        Next
+        Assert.True(chart.Series("Water").Enabled)
+
         results.EmissionComboBox.SelectedIndex = 1
         Assert.Equal(NewStudy.SubstanceData.relEmission(1, 2), results.EmissionChart.Series(1).Points(1).YValue)
 
         results.TimePointComboBox.SelectedIndex = 1
         Assert.Equal(SteadyState(1, 3), results.ResultPieChart.Series(0).Points(2).YValue)
+
+        ' A time point without emission is left out of the list and the table.
+        results = CalculatedResultForm({0, 10, 10, 0, 0, 0, 0}, {1, 0, 0, 0, 0, 0, 0}, {2, 10, 10, 5, 0, 0, 0})
+        Assert.Equal({"0", "2"}, results.TimePointComboBox.Items.Cast(Of String)())
+        Assert.Equal("2", results.MackayIIIDataGridView.Item(0, 1).Value)
+        results.TimePointComboBox.SelectedIndex = 1
+        Assert.Equal(SteadyState(2, 3), results.ResultPieChart.Series(0).Points(2).YValue)
     End Sub
 
     <Fact>

@@ -17,12 +17,15 @@ Friend Module TestForms
     End Function
 
     ''' <summary>
-    ''' Two emission rows, one year apart, into air and water, then Calculate.
+    ''' The given emission rows, or by default two rows one year apart into air and water, then
+    ''' Calculate.
     ''' </summary>
-    Function CalculatedResultForm() As ResultForm
+    Function CalculatedResultForm(ParamArray rows As Object()()) As ResultForm
         Dim main As MainForm = LoadedMainForm()
-        main.EmissionDataGridView.Rows.Add({0, 10, 10, 0, 0, 0, 0})
-        main.EmissionDataGridView.Rows.Add({1, 10, 10, 5, 0, 0, 0})
+        If rows.Length = 0 Then rows = {New Object() {0, 10, 10, 0, 0, 0, 0}, New Object() {1, 10, 10, 5, 0, 0, 0}}
+        For Each row In rows
+            main.EmissionDataGridView.Rows.Add(row)
+        Next
         My.MyProject.Forms.ResultForm = Nothing
         main.CalButton.PerformClick()
         Application.DoEvents()
