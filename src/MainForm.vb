@@ -36,7 +36,7 @@ Public Class MainForm
     ''' rows are added. Setting SelectedIndex below fires the combo handlers, which need LocationCol
     ''' and the substance rows already loaded.
     ''' </summary>
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub MainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Module1.dbsource = SourcePath                       ' Pfad zur Database festlegen
         DesignEnvDataGrid()                                 ' Datengrid Umweltdaten initialisieren
         DesignSubstanceDataProperties()                     ' Datengrid Stoffdaten properties festlegen
@@ -259,7 +259,7 @@ Public Class MainForm
 
 
     End Sub
-    Public Sub InilitialzeEmissions()
+    Public Sub InitializeEmissions()
 
     End Sub
     Public Sub ReadEnvData()
@@ -510,7 +510,7 @@ Public Class MainForm
 #End Region
 
 #Region "Substancedata"
-    Private Sub DataGridView1_CellContentClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles SubDataGridView.CellContentClick
+    Private Sub SubDataGridView_CellContentClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles SubDataGridView.CellContentClick
 
     End Sub
 #End Region
@@ -524,12 +524,12 @@ Public Class MainForm
     Private Sub SubstanceComboBox_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles SubstanceComboBox.SelectedIndexChanged
 
         Dim values(20) As Double
-        Dim sub3 As String
+        Dim SelectedSubstance As String
         ' Verbindung zur Datenbank herstellen
         Dim sql_con As System.Data.SQLite.SQLiteConnection
         Dim sql_cmd As System.Data.SQLite.SQLiteCommand
 
-        sub3 = Me.SubstanceComboBox.SelectedItem
+        SelectedSubstance = Me.SubstanceComboBox.SelectedItem
         sql_con = New SQLite.SQLiteConnection("Data Source=" & dbsource)
         sql_cmd = New SQLite.SQLiteCommand
         'Datenverbindung vorbereiten
@@ -672,9 +672,9 @@ Public Class MainForm
             .DT50air = tempenv(FindIndex("DT50air", SubDataParamNames, NumSubParam))
             .DT50water = tempenv(FindIndex("DT50water", SubDataParamNames, NumSubParam))
             .DT50sed = tempenv(FindIndex("DT50sed", SubDataParamNames, NumSubParam))
-            .DT50supssed = tempenv(FindIndex("DT50susp", SubDataParamNames, NumSubParam))
+            .DT50suspsed = tempenv(FindIndex("DT50susp", SubDataParamNames, NumSubParam))
             .DT50soil = tempenv(FindIndex("DT50soil", SubDataParamNames, NumSubParam))
-            .DT50bioata = tempenv(FindIndex("DT50biota", SubDataParamNames, NumSubParam))
+            .DT50biota = tempenv(FindIndex("DT50biota", SubDataParamNames, NumSubParam))
             ' Leaves the new-row line out of the count.
             .NumEmissionData = EmissionDataGridView.RowCount - 1
             ' RowCount includes the empty new-row line, so RowCount - 2 is the last data row: with
@@ -685,7 +685,7 @@ Public Class MainForm
         End With
 
         NewStudy.SubstanceData = tempSub
-        NewStudy.EvironmentalData = Environ
+        NewStudy.EnvironmentalData = Environ
 
         ' Verteilungsdaten berechnen lassen
         NewStudy.CalculateDistribution()

@@ -78,7 +78,7 @@ Public Class ResultForm
         EmissionCheckedListBox.Location = CompartmentsCheckedListBox.Location
 
 
-        ' Only time points with NewStudy(i) > 0 are offered. CreateMackaIIIDataGrid adds rows
+        ' Only time points with NewStudy(i) > 0 are offered. CreateMackayIIIDataGrid adds rows
         ' under the same test.
         For i = 0 To NewStudy.SubstanceData.NumEmissionData - 1
             TimePointNames(i) = NewStudy.SubstanceData.relEmission(i, 0).ToString
@@ -123,7 +123,7 @@ Public Class ResultForm
         EmissionComboBox.SelectedIndex = 0
         TimePointComboBox.SelectedIndex = 0
 
-        CreateMackaIIIDataGrid()
+        CreateMackayIIIDataGrid()
 
         If NewStudy.SubstanceData.UseSPT Then
             EmissionTextBox.Text = "By user entered emmision data of water and soil is modified to consider the effect of a sewage water treatment " &
@@ -147,7 +147,7 @@ Public Class ResultForm
 
     End Sub
 
-    Public Sub CreateMackaIIIDataGrid()
+    Public Sub CreateMackayIIIDataGrid()
 
         With MackayIIIDataGridView
             .Columns.Add("spTime", "Time (a)")
@@ -339,7 +339,7 @@ Public Class ResultForm
 
             Next
 
-            ' The data grid column colours in CreateMackaIIIDataGrid repeat these colours by hand,
+            ' The data grid column colours in CreateMackayIIIDataGrid repeat these colours by hand,
             ' so change both together.
             .Series(0).Color = Color.LightBlue 'Soilsurface
             .Series(1).Color = Color.Blue 'AirAB

@@ -19,8 +19,8 @@ Public Class Study
         ' other the current culture's default.
         StudyDate = Date.Today.ToString("dd/MM/yyyy")
     End Sub
-    Public Sub New(ByVal b As String)
-        Name = b
+    Public Sub New(ByVal StudyName As String)
+        Name = StudyName
         StudyDate = Date.Today.ToString
     End Sub
 
@@ -40,7 +40,7 @@ Public Class Study
             Return SubstVal
         End Get
     End Property
-    Public Property EvironmentalData As Environment
+    Public Property EnvironmentalData As Environment
         Set(ByVal value As Environment)
             EnvVal = value
         End Set
@@ -195,7 +195,7 @@ Public Class Study
 
             ' O4 first holds the DT50 values. They are turned into rates in p1 before the scenario
             ' loop reuses O4 for concentrations, so that order must stay.
-            O4 = New Double() {0, .DT50air, .DT50water, .DT50soil, .DT50sed, .DT50supssed, .DT50bioata}
+            O4 = New Double() {0, .DT50air, .DT50water, .DT50soil, .DT50sed, .DT50suspsed, .DT50biota}
             ' -99 marks a missing value. The fill-ins write back into SubstVal and depend on
             ' order: Kow and Kaw must be set before Henry, KOC and BCF are derived from them.
             If Not (.LogKow = -99) Then .Kow = 10 ^ .LogKow

@@ -15,9 +15,9 @@ Public Class Substance
     Dim DT50airValue As Double
     Dim DT50waterValue As Double
     Dim DT50sedValue As Double
-    Dim DT50supssedValue As Double
+    Dim DT50suspsedValue As Double
     Dim DT50soilValue As Double
-    Dim DT50bioataValue As Double
+    Dim DT50biotaValue As Double
     ''' <summary>
     ''' Each row is one emission point: column 0 is the time in years, and columns 1 to 6 are rates
     ''' into air, water, soil, sediment, suspended matter and biota.
@@ -107,12 +107,12 @@ Public Class Substance
     ''' DT50 values are divided by 24 for per-hour rates, so they are read as days; zero means no
     ''' degradation in that compartment.
     ''' </summary>
-    Public Property DT50bioata As Double
+    Public Property DT50biota As Double
         Set(ByVal value As Double)
-            DT50bioataValue = value
+            DT50biotaValue = value
         End Set
         Get
-            Return DT50bioataValue
+            Return DT50biotaValue
         End Get
     End Property
     Public Property DT50soil As Double
@@ -123,12 +123,12 @@ Public Class Substance
             Return DT50soilValue
         End Get
     End Property
-    Public Property DT50supssed As Double
+    Public Property DT50suspsed As Double
         Set(ByVal value As Double)
-            DT50supssedValue = value
+            DT50suspsedValue = value
         End Set
         Get
-            Return DT50supssedValue
+            Return DT50suspsedValue
         End Get
     End Property
     Public Property DT50sed As Double

@@ -61,10 +61,10 @@ Public Class MainFormTests
         Dim main As MainForm = My.MyProject.Forms.MainForm
 
         With NewStudy
-            Assert.Equal(40000, .EvironmentalData.Area)
-            Assert.Equal(285, .EvironmentalData.Temperature)
+            Assert.Equal(40000, .EnvironmentalData.Area)
+            Assert.Equal(285, .EnvironmentalData.Temperature)
             Assert.Equal(290.83, .SubstanceData.MolarMass)
-            Assert.Equal(229, .SubstanceData.DT50bioata)
+            Assert.Equal(229, .SubstanceData.DT50biota)
             Assert.Equal(2, .SubstanceData.NumEmissionData)
             Assert.Equal(1, .SubstanceData.ObsTime)
             Assert.True(.SubstanceData.UseSPT)
