@@ -86,29 +86,29 @@ Public Class Study
     ''' lowest row or column.
     ''' </summary>
     Function SludgeFraction() As Double
-        Dim x1, x2, x3, x4, x5 As Double
+        Dim LogHenry, LogKOC, FirstRowValue, Lower, Upper As Double
         SludgeFraction = 0D
         With SubstVal
-            x1 = Math.Min(Math.Max(Math.Log10(.Henry), -4), 4)
-            x2 = Math.Min(Math.Max(Math.Log10(.KOC), 0), 7)
+            LogHenry = Math.Min(Math.Max(Math.Log10(.Henry), -4), 4)
+            LogKOC = Math.Min(Math.Max(Math.Log10(.KOC), 0), 7)
         End With
-        x4 = SubstVal.SPT(Int(x1) + 4, Int(x2))
+        Lower = SubstVal.SPT(Int(LogHenry) + 4, Int(LogKOC))
         ' At log10 KOC of 7, and at log10 Henry of 4 below, there is no next column or row, so the
         ' edge value is used as is.
-        If x2 <> 7 Then
-            x5 = SubstVal.SPT(Int(x1) + 4, Int(x2) + 1)
-            x3 = x4 + (x5 - x4) * (x2 - Int(x2))
-        Else : x3 = x4
+        If LogKOC <> 7 Then
+            Upper = SubstVal.SPT(Int(LogHenry) + 4, Int(LogKOC) + 1)
+            FirstRowValue = Lower + (Upper - Lower) * (LogKOC - Int(LogKOC))
+        Else : FirstRowValue = Lower
         End If
-        If x1 <> 4 Then
-            x4 = SubstVal.SPT(Int(x1) + 5, Int(x2))
-            If x2 <> 7 Then
-                x5 = SubstVal.SPT(Int(x1) + 5, Int(x2) + 1)
-                SludgeFraction = x4 + (x5 - x4) * (x2 - Int(x2))
-            Else : SludgeFraction = x4
+        If LogHenry <> 4 Then
+            Lower = SubstVal.SPT(Int(LogHenry) + 5, Int(LogKOC))
+            If LogKOC <> 7 Then
+                Upper = SubstVal.SPT(Int(LogHenry) + 5, Int(LogKOC) + 1)
+                SludgeFraction = Lower + (Upper - Lower) * (LogKOC - Int(LogKOC))
+            Else : SludgeFraction = Lower
             End If
-            SludgeFraction = x3 + (SludgeFraction - x3) * (x1 - Int(x1))
-        Else : SludgeFraction = x3
+            SludgeFraction = FirstRowValue + (SludgeFraction - FirstRowValue) * (LogHenry - Int(LogHenry))
+        Else : SludgeFraction = FirstRowValue
         End If
 
     End Function
@@ -121,86 +121,86 @@ Public Class Study
     ''' </summary>
     Public Sub CalculateDistribution()
 
-        Dim M(6, 6) As Double
-        Dim W3(3) As Double
-        Dim K2(6) As Double
-        Dim S(6, 6) As Double
-        Dim V2(6, 7) As Double
-        Dim I3(6, 6) As Double
-        Dim u(6) As Double
-        Dim L1(6) As Double
-        Dim X3(), K1(), O4(), I(), p1(), w1() As Double
-        Dim k(), w(), x1() As Double
-        Dim R As Byte, P As Byte
-        Dim O, X, O1, H, Y2, y, W4, d1, X2 As Double
+        Dim Pairs(6, 6) As Double
+        Dim Overall(3) As Double
+        Dim Amount(6) As Double
+        Dim TransferCoeff(6, 6) As Double
+        Dim Augmented(6, 7) As Double
+        Dim SystemMatrix(6, 6) As Double
+        Dim Increment(6) As Double
+        Dim FlushRate(6) As Double
+        Dim Diagonal(), Loss(), Concentration(), Conductance(), DegRate(), Fugacity() As Double
+        Dim Capacity(), Volume(), Contact() As Double
+        Dim FirstComp As Byte, SecondComp As Byte
+        Dim GasConstant, BiotaFactor, TimeStep, Resistance, TotalLoss, LossRate, RelTotal, RateSum, Exchange As Double
         Dim y1 As Integer
-        Dim P2 As Integer
+        Dim EmissionRow As Integer
         Dim LL As Integer
-        Dim M1 As Integer
-        Dim L(,) As Double
+        Dim ResultRow As Integer
+        Dim HourlyEmission(,) As Double
 
-        ' Each row of M is one exchange pair of compartments: air-water, air-soil, water-sediment,
-        ' water-suspended, water-biota. S holds the matching coefficient for each side of the
-        ' pair.
-        M(1, 1) = 1
-        M(1, 2) = 2
-        M(2, 1) = 1
-        M(2, 2) = 3
-        M(3, 1) = 2
-        M(3, 2) = 4
-        M(4, 1) = 2
-        M(4, 2) = 5
-        M(5, 1) = 2
-        M(5, 2) = 6
+        ' Each row of Pairs is one exchange pair of compartments: air-water, air-soil,
+        ' water-sediment, water-suspended, water-biota. TransferCoeff holds the matching
+        ' coefficient for each side of the pair.
+        Pairs(1, 1) = 1
+        Pairs(1, 2) = 2
+        Pairs(2, 1) = 1
+        Pairs(2, 2) = 3
+        Pairs(3, 1) = 2
+        Pairs(3, 2) = 4
+        Pairs(4, 1) = 2
+        Pairs(4, 2) = 5
+        Pairs(5, 1) = 2
+        Pairs(5, 2) = 6
 
-        S(1, 1) = 10
-        S(1, 2) = 0.05
-        S(2, 1) = 2
-        S(2, 2) = 0.01
-        S(3, 1) = 0.001
-        S(3, 2) = 0.0001
-        S(4, 1) = 0.001
-        S(4, 2) = 0.0001
-        S(5, 1) = 0.001
-        S(5, 2) = 0.0001
+        TransferCoeff(1, 1) = 10
+        TransferCoeff(1, 2) = 0.05
+        TransferCoeff(2, 1) = 2
+        TransferCoeff(2, 2) = 0.01
+        TransferCoeff(3, 1) = 0.001
+        TransferCoeff(3, 2) = 0.0001
+        TransferCoeff(4, 1) = 0.001
+        TransferCoeff(4, 2) = 0.0001
+        TransferCoeff(5, 1) = 0.001
+        TransferCoeff(5, 2) = 0.0001
 
 
         For y1 = 1 To 6
-            L1(y1) = 0
+            FlushRate(y1) = 0
         Next y1
         'Air:
-        L1(1) = EnvVal.AirResidTime
+        FlushRate(1) = EnvVal.AirResidTime
         ' Residence time becomes a per-hour flushing rate; a value of zero or less means no
         ' advective loss. Suspended matter is flushed with the water.
-        If L1(1) > 0 Then L1(1) = 1 / L1(1) / 24
-        L1(2) = EnvVal.WaterResidTime
-        If L1(2) > 0 Then L1(2) = 1 / L1(2) / 24
-        L1(5) = L1(2)
-        ReDim X3(6)
-        ReDim K1(6)
-        ReDim O4(6)
-        ReDim I(6)
-        ReDim p1(6)
-        ReDim w1(6)
-        O = 8.314
-        X = 1
-        ReDim k(6)
-        ReDim w(6)
-        ReDim x1(6)
+        If FlushRate(1) > 0 Then FlushRate(1) = 1 / FlushRate(1) / 24
+        FlushRate(2) = EnvVal.WaterResidTime
+        If FlushRate(2) > 0 Then FlushRate(2) = 1 / FlushRate(2) / 24
+        FlushRate(5) = FlushRate(2)
+        ReDim Diagonal(6)
+        ReDim Loss(6)
+        ReDim Concentration(6)
+        ReDim Conductance(6)
+        ReDim DegRate(6)
+        ReDim Fugacity(6)
+        GasConstant = 8.314
+        BiotaFactor = 1
+        ReDim Capacity(6)
+        ReDim Volume(6)
+        ReDim Contact(6)
 
-        W4 = 0
-        d1 = 0
+        RelTotal = 0
+        RateSum = 0
 
         With SubstVal
 
-            ' O4 first holds the DT50 values. They are turned into rates in p1 before the scenario
-            ' loop reuses O4 for concentrations, so that order must stay.
-            O4 = New Double() {0, .DT50air, .DT50water, .DT50soil, .DT50sed, .DT50suspsed, .DT50biota}
+            ' Concentration first holds the DT50 values. They are turned into rates in DegRate
+            ' before the scenario loop reuses Concentration, so that order must stay.
+            Concentration = New Double() {0, .DT50air, .DT50water, .DT50soil, .DT50sed, .DT50suspsed, .DT50biota}
             ' -99 marks a missing value. The fill-ins write back into SubstVal and depend on
             ' order: Kow and Kaw must be set before Henry, KOC and BCF are derived from them.
             If Not (.LogKow = -99) Then .Kow = 10 ^ .LogKow
             If Not (.LogKaw = -99) Then .Kaw = 10 ^ .LogKaw
-            If .Henry = -99 Then .Henry = .Kaw * O * EnvVal.Temperature
+            If .Henry = -99 Then .Henry = .Kaw * GasConstant * EnvVal.Temperature
             If .KOC = -99 Then .KOC = 0.411 * .Kow
             If .BCF = -99 Then .BCF = 0.048 * .Kow
 
@@ -208,81 +208,82 @@ Public Class Study
 
         ' Capacity per compartment. Soil, sediment and suspended matter scale the water capacity
         ' by KOC, organic carbon percent and SoilDensity, and biota scales it by BCF.
-        k(1) = 1 / (O * EnvVal.Temperature)
-        k(2) = 1 / SubstVal.Henry
-        k(3) = k(2) * SubstVal.KOC * (EnvVal.SoilOC / 100) * EnvVal.SoilDensity
-        k(4) = k(2) * SubstVal.KOC * (EnvVal.SedOC / 100) * EnvVal.SoilDensity
-        k(5) = k(2) * SubstVal.KOC * (EnvVal.SuspOC / 100) * EnvVal.SoilDensity
-        k(6) = k(2) * SubstVal.BCF * X
+        Capacity(1) = 1 / (GasConstant * EnvVal.Temperature)
+        Capacity(2) = 1 / SubstVal.Henry
+        Capacity(3) = Capacity(2) * SubstVal.KOC * (EnvVal.SoilOC / 100) * EnvVal.SoilDensity
+        Capacity(4) = Capacity(2) * SubstVal.KOC * (EnvVal.SedOC / 100) * EnvVal.SoilDensity
+        Capacity(5) = Capacity(2) * SubstVal.KOC * (EnvVal.SuspOC / 100) * EnvVal.SoilDensity
+        Capacity(6) = Capacity(2) * SubstVal.BCF * BiotaFactor
 
         ' Compartment volumes. Height is scaled by 1000 and soil and sediment depths are divided
         ' by 100, while WaterDepth is used as is, so each input carries its own unit.
-        w(1) = EnvVal.Area * 1000000 * EnvVal.Height * 1000
-        w(2) = EnvVal.Area * 1000000 * EnvVal.WaterDepth * (EnvVal.WaterFraction / 100)
-        w(3) = EnvVal.Area * 1000000 * (EnvVal.SoilDepth / 100) * (100 - EnvVal.WaterFraction) / 100
-        w(4) = EnvVal.Area * 1000000 * (EnvVal.SedDepth / 100) * (EnvVal.WaterFraction / 100)
-        w(5) = w(2) * EnvVal.SuspFraction / 1000000
-        w(6) = w(2) * EnvVal.BiotaFraction / 1000000
+        Volume(1) = EnvVal.Area * 1000000 * EnvVal.Height * 1000
+        Volume(2) = EnvVal.Area * 1000000 * EnvVal.WaterDepth * (EnvVal.WaterFraction / 100)
+        Volume(3) = EnvVal.Area * 1000000 * (EnvVal.SoilDepth / 100) * (100 - EnvVal.WaterFraction) / 100
+        Volume(4) = EnvVal.Area * 1000000 * (EnvVal.SedDepth / 100) * (EnvVal.WaterFraction / 100)
+        Volume(5) = Volume(2) * EnvVal.SuspFraction / 1000000
+        Volume(6) = Volume(2) * EnvVal.BiotaFraction / 1000000
 
-        x1(1) = EnvVal.Area * EnvVal.WaterFraction / 100
-        x1(2) = EnvVal.Area * (100 - EnvVal.WaterFraction) / 100
-        x1(3) = EnvVal.Area * EnvVal.WaterFraction / 100
-        x1(4) = w(5) / 1.6666666666666667E-05
-        x1(5) = w(6) / 0.0016666666666666668
-        Dim j As Integer, z1, q As Integer, p3, q1 As Integer
+        Contact(1) = EnvVal.Area * EnvVal.WaterFraction / 100
+        Contact(2) = EnvVal.Area * (100 - EnvVal.WaterFraction) / 100
+        Contact(3) = EnvVal.Area * EnvVal.WaterFraction / 100
+        Contact(4) = Volume(5) / 1.6666666666666667E-05
+        Contact(5) = Volume(6) / 0.0016666666666666668
+        Dim Hours As Integer, z1, q As Integer, p3, q1 As Integer
 
         ' Rounded to whole hours when stored as Integer; ObsTime 2 gives 17520.
-        j = SubstVal.ObsTime * 24 * 365 'hourly basis
-        O1 = 1
-        M1 = 0
-        P2 = 0
-        ReDim L(j, 6)
+        Hours = SubstVal.ObsTime * 24 * 365 'hourly basis
+        TimeStep = 1
+        ResultRow = 0
+        EmissionRow = 0
+        ReDim HourlyEmission(Hours, 6)
         'The parameter substance input is in years. The model works here with hours.
-        For q = 1 To j Step O1 'building the matrix of variations cum amounts.
-            ' Column 0 of EmissionInput holds times in years. P2 moves on to the last row whose time
-            ' this hour has passed. Before the first row's time and past the last row's, that
-            ' row's rates are used flat; between rows P2 and P2 + 1, LINT interpolates them.
-            Do While P2 < SubstVal.NumEmissionData - 1 AndAlso (q / 24 / 365) > SubstVal.EmissionInput(P2 + 1, 0)
-                P2 = P2 + 1
+        For q = 1 To Hours Step TimeStep 'building the matrix of variations cum amounts.
+            ' Column 0 of EmissionInput holds times in years. EmissionRow moves on to the last row
+            ' whose time this hour has passed. Before the first row's time and past the last row's,
+            ' that row's rates are used flat; between it and the next row, LINT interpolates them.
+            Do While EmissionRow < SubstVal.NumEmissionData - 1 AndAlso (q / 24 / 365) > SubstVal.EmissionInput(EmissionRow + 1, 0)
+                EmissionRow = EmissionRow + 1
             Loop
-            If (q / 24 / 365) <= SubstVal.EmissionInput(P2, 0) OrElse P2 = SubstVal.NumEmissionData - 1 Then
+            If (q / 24 / 365) <= SubstVal.EmissionInput(EmissionRow, 0) OrElse EmissionRow = SubstVal.NumEmissionData - 1 Then
                 For y1 = 1 To 6
-                    L(q, y1) = SubstVal.EmissionInput(P2, y1)
+                    HourlyEmission(q, y1) = SubstVal.EmissionInput(EmissionRow, y1)
                 Next y1
             Else
                 For y1 = 1 To 6
-                    L(q, y1) = LINT(New Double() {SubstVal.EmissionInput(P2, 0), SubstVal.EmissionInput(P2 + 1, 0)}, New Double() {SubstVal.EmissionInput(P2, y1), SubstVal.EmissionInput(P2 + 1, y1)}, q / 24 / 365)
+                    HourlyEmission(q, y1) = LINT(New Double() {SubstVal.EmissionInput(EmissionRow, 0), SubstVal.EmissionInput(EmissionRow + 1, 0)}, New Double() {SubstVal.EmissionInput(EmissionRow, y1), SubstVal.EmissionInput(EmissionRow + 1, y1)}, q / 24 / 365)
                 Next y1
             End If
         Next q
-        Dim a() As Double
+        Dim EmissionTotal() As Double
         ' relEmission column 0 copies the time, and columns 1 to 6 become percent of the row
         ' total. A row totalling zero or less keeps its raw values, so its sum stays at or below
         ' zero and the scenario loop always skips it.
-        ReDim a(0 To SubstVal.NumEmissionData - 1)
+        ReDim EmissionTotal(0 To SubstVal.NumEmissionData - 1)
         For z1 = 0 To SubstVal.NumEmissionData - 1
             SubstVal.relEmission(z1, 0) = SubstVal.Emission(z1, 0)
             For q1 = 1 To 6
-                a(z1) += SubstVal.Emission(z1, q1)
+                EmissionTotal(z1) += SubstVal.Emission(z1, q1)
             Next
         Next
 
         For z1 = 0 To SubstVal.NumEmissionData - 1
             For q1 = 1 To 6
-                If a(z1) > 0 Then
-                    SubstVal.relEmission(z1, q1) = 100 * (SubstVal.EmissionInput(z1, q1) / a(z1))
+                If EmissionTotal(z1) > 0 Then
+                    SubstVal.relEmission(z1, q1) = 100 * (SubstVal.EmissionInput(z1, q1) / EmissionTotal(z1))
                 Else : SubstVal.relEmission(z1, q1) = SubstVal.EmissionInput(z1, q1)
                 End If
             Next
         Next
 
         ' Moves ConnectionFraction percent times SludgeFraction percent of the water emission to
-        ' soil; 80 and 25 move 20 percent. L is built before this step, so it is moved separately.
+        ' soil; 80 and 25 move 20 percent. HourlyEmission is built before this step, so it is
+        ' moved separately.
         ' Emission is rewritten from EmissionInput, so a second call moves the share only once.
         If SubstVal.UseSPT Then
-            For p3 = 1 To j
-                L(p3, 3) = L(p3, 3) + L(p3, 2) * (EnvVal.ConnectionFraction) / 100 * (SludgeFraction) / 100
-                L(p3, 2) = L(p3, 2) - L(p3, 2) * (EnvVal.ConnectionFraction) / 100 * (SludgeFraction) / 100
+            For p3 = 1 To Hours
+                HourlyEmission(p3, 3) = HourlyEmission(p3, 3) + HourlyEmission(p3, 2) * (EnvVal.ConnectionFraction) / 100 * (SludgeFraction) / 100
+                HourlyEmission(p3, 2) = HourlyEmission(p3, 2) - HourlyEmission(p3, 2) * (EnvVal.ConnectionFraction) / 100 * (SludgeFraction) / 100
             Next p3
 
             For z1 = 0 To SubstVal.NumEmissionData - 1
@@ -294,38 +295,38 @@ Public Class Study
         End If
 
         ' Each pair's conductance uses two resistances in series, one per side, times the contact
-        ' value in x1. I(6) stays zero because there are only five pairs.
+        ' value in Contact. Conductance(6) stays zero because there are only five pairs.
         For y1 = 1 To 5
-            R = M(y1, 1)
-            P = M(y1, 2)
-            H = 1 / (S(y1, 1) * k(R)) + 1 / (S(y1, 2) * k(P))
-            I(y1) = x1(y1) / H
+            FirstComp = Pairs(y1, 1)
+            SecondComp = Pairs(y1, 2)
+            Resistance = 1 / (TransferCoeff(y1, 1) * Capacity(FirstComp)) + 1 / (TransferCoeff(y1, 2) * Capacity(SecondComp))
+            Conductance(y1) = Contact(y1) / Resistance
         Next y1
-        I(6) = 0
+        Conductance(6) = 0
 
         For y1 = 1 To 6 ' damping constant
             ' A DT50 of zero means no degradation, not instant loss.
-            If (O4(y1) <> 0) Then
+            If (Concentration(y1) <> 0) Then
                 ' ln 2 / DT50 / 24 gives a per-hour rate; a DT50 of 1 gives about 0.0289.
-                p1(y1) = Math.Log(2) / O4(y1) / 24
-            Else : p1(y1) = 0
+                DegRate(y1) = Math.Log(2) / Concentration(y1) / 24
+            Else : DegRate(y1) = 0
             End If
         Next y1
 
-        d1 = 0
+        RateSum = 0
         For y1 = 1 To 6
-            d1 += p1(y1) + L1(y1)
+            RateSum += DegRate(y1) + FlushRate(y1)
         Next y1
 
 
         For y1 = 1 To 6
-            w1(y1) = 0
+            Fugacity(y1) = 0
         Next y1
 
         For y1 = 1 To 6
-            X3(y1) = 0
+            Diagonal(y1) = 0
             For q1 = 1 To 7
-                V2(y1, q1) = 0
+                Augmented(y1, q1) = 0
             Next q1
         Next y1
 
@@ -333,97 +334,97 @@ Public Class Study
         ' conductances plus the compartment's degradation and flushing loss, which gives the
         ' steady-state mass balance.
         For y1 = 1 To 5
-            R = M(y1, 1)
-            P = M(y1, 2)
-            V2(R, P) = -I(y1)
-            V2(P, R) = -I(y1)
+            FirstComp = Pairs(y1, 1)
+            SecondComp = Pairs(y1, 2)
+            Augmented(FirstComp, SecondComp) = -Conductance(y1)
+            Augmented(SecondComp, FirstComp) = -Conductance(y1)
         Next y1
 
         For y1 = 1 To 6
             For q1 = 1 To 6
-                X3(y1) = X3(y1) - V2(y1, q1) 'steady-state
+                Diagonal(y1) = Diagonal(y1) - Augmented(y1, q1) 'steady-state
             Next q1
-            X3(y1) = X3(y1) + w(y1) * k(y1) * (p1(y1) + L1(y1))
-            V2(y1, y1) = X3(y1)
+            Diagonal(y1) = Diagonal(y1) + Volume(y1) * Capacity(y1) * (DegRate(y1) + FlushRate(y1))
+            Augmented(y1, y1) = Diagonal(y1)
         Next y1
 
-        ' I3 keeps the unsolved matrix because GaussJordan changes the array it is given; V2 is
-        ' refilled from I3 for every emission row.
+        ' SystemMatrix keeps the unsolved matrix because GaussJordan changes the array it is
+        ' given; Augmented is refilled from SystemMatrix for every emission row.
         For y1 = 1 To 6
             For q1 = 1 To 6
-                I3(y1, q1) = V2(y1, q1)
+                SystemMatrix(y1, q1) = Augmented(y1, q1)
             Next q1
         Next y1
 
 
         For z1 = 0 To SubstVal.NumEmissionData - 1
-            W4 = 0
+            RelTotal = 0
             For y1 = 1 To 6
-                W4 = W4 + SubstVal.relEmission(z1, y1)
+                RelTotal = RelTotal + SubstVal.relEmission(z1, y1)
             Next y1
-            If W4 > 0 Then
+            If RelTotal > 0 Then
                 'N.B.: the substance.relEmission is percentage scale
                 'Solutions matrix:
 
                 For y1 = 1 To 6
                     For q1 = 1 To 6
-                        V2(y1, q1) = I3(y1, q1)
+                        Augmented(y1, q1) = SystemMatrix(y1, q1)
                     Next q1
                 Next y1
 
                 For y1 = 1 To 6
                     ' The system is linear, so feeding percentages instead of absolute emissions
                     ' leaves the shares, the half-life and the plateau factor unchanged.
-                    V2(y1, 7) = SubstVal.relEmission(z1, y1) / SubstVal.MolarMass
+                    Augmented(y1, 7) = SubstVal.relEmission(z1, y1) / SubstVal.MolarMass
                 Next y1
 
-                V2 = GaussJordan(V2, 6)
+                Augmented = GaussJordan(Augmented, 6)
 
                 For y1 = 1 To 6
-                    w1(y1) = V2(y1, 7)
+                    Fugacity(y1) = Augmented(y1, 7)
                 Next y1
 
                 For y1 = 1 To 6
-                    O4(y1) = w1(y1) * k(y1)
+                    Concentration(y1) = Fugacity(y1) * Capacity(y1)
                 Next y1
 
-                W3(2) = 0
+                Overall(2) = 0
                 For y1 = 1 To 6
-                    K2(y1) = O4(y1) * w(y1)
-                    W3(2) += K2(y1)
+                    Amount(y1) = Concentration(y1) * Volume(y1)
+                    Overall(2) += Amount(y1)
                 Next y1
 
-                Y2 = 0
+                TotalLoss = 0
                 For y1 = 1 To 6 ' system propaerty: parameter L
-                    K1(y1) = w(y1) * O4(y1) * (p1(y1) + L1(y1))
-                    Y2 = Y2 + K1(y1)
+                    Loss(y1) = Volume(y1) * Concentration(y1) * (DegRate(y1) + FlushRate(y1))
+                    TotalLoss = TotalLoss + Loss(y1)
                 Next y1
 
                 ' Overall loss rate per hour is total degradation plus flushing over the total
-                ' amount held. If it is zero, W3(3) keeps the previous row's value and the plateau
-                ' factor becomes infinite.
-                y = Y2 / W3(2)
+                ' amount held. If it is zero, Overall(3) keeps the previous row's value and the
+                ' plateau factor becomes infinite.
+                LossRate = TotalLoss / Overall(2)
 
-                If y <> 0 Then
+                If LossRate <> 0 Then
                     ' 8760 hours per year, so the half-life is in years.
-                    W3(3) = Math.Log(2) / y / 8760
+                    Overall(3) = Math.Log(2) / LossRate / 8760
                 End If
-                PlateauFactorValue(z1) = 1 + Math.Exp(-y * 8760) / (1 - Math.Exp(-y * 8760))
-                GlobalDT50Value(z1) = W3(3)
+                PlateauFactorValue(z1) = 1 + Math.Exp(-LossRate * 8760) / (1 - Math.Exp(-LossRate * 8760))
+                GlobalDT50Value(z1) = Overall(3)
 
                 For y1 = 1 To 6
-                    ' Both become percentages: K1 of the total loss, K2 of the total amount.
-                    K1(y1) = K1(y1) * 100 / Y2
-                    K2(y1) = K2(y1) * 100 / W3(2)
+                    ' Both become percentages: Loss of the total loss, Amount of the total amount.
+                    Loss(y1) = Loss(y1) * 100 / TotalLoss
+                    Amount(y1) = Amount(y1) * 100 / Overall(2)
                 Next y1
                 For y1 = 1 To 6
-                    SteadyState(z1, y1) = K2(y1)
+                    SteadyState(z1, y1) = Amount(y1)
                 Next y1
-                Y2 = 0
+                TotalLoss = 0
 
                 For y1 = 1 To 6 ' system propaerty: parameter L
-                    K1(y1) = w(y1) * O4(y1) * (p1(y1) + L1(y1))
-                    Y2 = Y2 + K1(y1)
+                    Loss(y1) = Volume(y1) * Concentration(y1) * (DegRate(y1) + FlushRate(y1))
+                    TotalLoss = TotalLoss + Loss(y1)
                 Next y1
 
             End If
@@ -431,37 +432,37 @@ Public Class Study
         For y1 = 1 To 6
             ' The dynamic run starts from an empty environment, not from the steady state just
             ' solved.
-            w1(y1) = 0
+            Fugacity(y1) = 0
         Next y1
         'Finite difference methods
 
-        For LL = 1 To j Step O1
+        For LL = 1 To Hours Step TimeStep
             ' Explicit one-hour step: emission in, minus degradation and flushing, minus net
-            ' exchange. The diagonal of I3 drops out, since its difference w1(y1) - w1(y1) is
-            ' zero. Every w(y1)*k(y1) must be nonzero.
+            ' exchange. The diagonal of SystemMatrix drops out, since its difference
+            ' Fugacity(y1) - Fugacity(y1) is zero. Every Volume(y1)*Capacity(y1) must be nonzero.
             For y1 = 1 To 6
-                X2 = 0
+                Exchange = 0
                 For q1 = 1 To 6
-                    X2 = X2 - I3(y1, q1) * (w1(y1) - w1(q1))
+                    Exchange = Exchange - SystemMatrix(y1, q1) * (Fugacity(y1) - Fugacity(q1))
                 Next q1
-                u(y1) = (O1 / (w(y1) * k(y1))) * ((L(LL, y1) / SubstVal.MolarMass) - w(y1) * k(y1) * w1(y1) * (p1(y1) + L1(y1)) - X2)
+                Increment(y1) = (TimeStep / (Volume(y1) * Capacity(y1))) * ((HourlyEmission(LL, y1) / SubstVal.MolarMass) - Volume(y1) * Capacity(y1) * Fugacity(y1) * (DegRate(y1) + FlushRate(y1)) - Exchange)
             Next y1
-            'u(y1) is ug
+            'Increment(y1) is ug
             For y1 = 1 To 6
                 ' All six increments are computed before any is applied, so each step uses the
                 ' previous hour's values.
-                w1(y1) = w1(y1) + u(y1)
+                Fugacity(y1) = Fugacity(y1) + Increment(y1)
             Next
-            'so i have calculated the internal contribution u(k) and the w1 at the time
-            'LL with the external emissions.
+            'so i have calculated the internal contribution Increment(k) and the Fugacity at the
+            'time LL with the external emissions.
             If (LL Mod 240) = 0 Then
-                Result(M1, 0) = LL / 24 / 365
+                Result(ResultRow, 0) = LL / 24 / 365
                 For y1 = 1 To 6
-                    Result(M1, y1) = w1(y1) * k(y1) * w(y1)
+                    Result(ResultRow, y1) = Fugacity(y1) * Capacity(y1) * Volume(y1)
                 Next y1
-                M1 = M1 + 1
+                ResultRow = ResultRow + 1
             End If
-            EntriesResult = M1
+            EntriesResult = ResultRow
         Next LL
 
     End Sub
@@ -481,43 +482,43 @@ Public Class Study
         '       Note: A(I,J) and B(I) are destroyed after solution
 
 
-        Dim B As Double, C As Double
+        Dim Swap As Double, Factor As Double
         Dim i As Integer, l As Integer
-        Dim k As Byte
-        Dim j As Integer, Y7 As Integer, k1 As Integer
+        Dim PivotFound As Byte
+        Dim j As Integer, Row As Integer, Col As Integer
 
 
         For i = 1 To n
-            k = 0
+            PivotFound = 0
             For l = i To n
 
                 If a(l, i) <> 0 Then
 
                     For j = 1 To n + 1
-                        B = a(i, j)
+                        Swap = a(i, j)
                         a(i, j) = a(l, j)
-                        a(l, j) = B
+                        a(l, j) = Swap
                     Next j
 
-                    k = 1
+                    PivotFound = 1
                     l = n
                 End If
             Next l
-            If k <> 0 Then
+            If PivotFound <> 0 Then
 
-                C = 1 / a(i, i)
+                Factor = 1 / a(i, i)
                 For j = 1 To n + 1
-                    a(i, j) = C * a(i, j)
+                    a(i, j) = Factor * a(i, j)
                 Next j
 
-                For Y7 = 1 To n
-                    If Y7 <> i Then
-                        C = -a(Y7, i)
-                        For k1 = 1 To n + 1
-                            a(Y7, k1) = a(Y7, k1) + C * a(i, k1)
-                        Next k1
+                For Row = 1 To n
+                    If Row <> i Then
+                        Factor = -a(Row, i)
+                        For Col = 1 To n + 1
+                            a(Row, Col) = a(Row, Col) + Factor * a(i, Col)
+                        Next Col
                     End If
-                Next Y7
+                Next Row
             End If
         Next i
         GaussJordan = a
