@@ -241,10 +241,8 @@ Public Class ResultForm
             .ChartAreas(0).AxisY.TitleFont = font
 
 
-            .ChartAreas(0).AxisX.LabelStyle.Font() = New System.Drawing.Font("Thahoma", 12.0!,
-            CType((System.Drawing.FontStyle.Regular), System.Drawing.FontStyle))
-            .ChartAreas(0).AxisY.LabelStyle.Font() = New System.Drawing.Font("Thahoma", 12.0!,
-            CType((System.Drawing.FontStyle.Regular), System.Drawing.FontStyle))
+            .ChartAreas(0).AxisX.LabelStyle.Font() = New System.Drawing.Font("Tahoma", 12.0!, System.Drawing.FontStyle.Regular)
+            .ChartAreas(0).AxisY.LabelStyle.Font() = New System.Drawing.Font("Tahoma", 12.0!, System.Drawing.FontStyle.Regular)
 
             For j = 0 To 5
                 .Series.Add(New DataVisualization.Charting.Series(CompartmentNames(j)))
@@ -326,10 +324,8 @@ Public Class ResultForm
             .ChartAreas(0).AxisY.TitleFont = font
 
 
-            .ChartAreas(0).AxisX.LabelStyle.Font() = New System.Drawing.Font("Thahoma", 12.0!,
-            CType((System.Drawing.FontStyle.Regular), System.Drawing.FontStyle))
-            .ChartAreas(0).AxisY.LabelStyle.Font() = New System.Drawing.Font("Thahoma", 12.0!,
-            CType((System.Drawing.FontStyle.Regular), System.Drawing.FontStyle))
+            .ChartAreas(0).AxisX.LabelStyle.Font() = New System.Drawing.Font("Tahoma", 12.0!, System.Drawing.FontStyle.Regular)
+            .ChartAreas(0).AxisY.LabelStyle.Font() = New System.Drawing.Font("Tahoma", 12.0!, System.Drawing.FontStyle.Regular)
 
             For j = 0 To 5
                 .Series.Add(New DataVisualization.Charting.Series(CompartmentNames(j)))
@@ -341,12 +337,12 @@ Public Class ResultForm
 
             ' The data grid column colours in CreateMackayIIIDataGrid repeat these colours by hand,
             ' so change both together.
-            .Series(0).Color = Color.LightBlue 'Soilsurface
-            .Series(1).Color = Color.Blue 'AirAB
-            .Series(2).Color = Color.Brown  'SoilBC
-            .Series(3).Color = Color.SaddleBrown 'SoilDE
-            .Series(4).Color = Color.DarkGray 'Sludge
-            .Series(5).Color = Color.ForestGreen 'Groundwater
+            .Series(0).Color = Color.LightBlue 'Air
+            .Series(1).Color = Color.Blue 'Water
+            .Series(2).Color = Color.Brown 'Soil
+            .Series(3).Color = Color.SaddleBrown 'Sediment
+            .Series(4).Color = Color.DarkGray 'Susp. sediment
+            .Series(5).Color = Color.ForestGreen 'Biota
 
             For i = 0 To NewStudy.EntriesResult - 1
                 For j = 0 To 5
@@ -670,13 +666,13 @@ Public Class ResultForm
     Private Sub KopierenToolStripButton_Click(sender As Object, e As EventArgs) Handles KopierenToolStripButton.Click
 
         If ResultTabControl.SelectedIndex = 3 Then  'Report
-            Dim something As New DataObject
+            Dim ReportData As New DataObject
             ' Both RTF and plain text are placed on the clipboard so the paste target can choose.
             ' Only the current selection is copied, and an empty selection copies nothing useful.
-            something.SetText(ReportRichTextBox.SelectedRtf, TextDataFormat.Rtf)
-            something.SetText(ReportRichTextBox.SelectedText, TextDataFormat.Text)
+            ReportData.SetText(ReportRichTextBox.SelectedRtf, TextDataFormat.Rtf)
+            ReportData.SetText(ReportRichTextBox.SelectedText, TextDataFormat.Text)
             ' True keeps the data on the clipboard after the application exits.
-            Clipboard.SetDataObject(something, True)
+            Clipboard.SetDataObject(ReportData, True)
         Else
 
             Using ms As New System.IO.MemoryStream
