@@ -246,10 +246,8 @@ Module Module1
 
 
     Public Function Trapezoid(ByVal a As Double, ByVal b As Double, ByVal fa As Double, ByVal fb As Double) As Double
-        Dim h As Double = 0
         ' Example: a = 0, b = 2, fa = 1, fb = 3 gives 0.5 * 2 * 4 = 4.
-        h = 1 / 2 * (b - a) * (fa + fb)
-        Return h
+        Return 1 / 2 * (b - a) * (fa + fb)
     End Function
 
     Public Function Maximum(ByVal Data(,) As Double, ByVal Startindex As Integer, ByVal Endindex As Integer, ByVal Colindex As Integer) As Double()
